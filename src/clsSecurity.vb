@@ -2,7 +2,7 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
 
-Module clsSecurity
+Public Module clsSecurity
     Public Class CSecurity
         ' allows selection of the symmectric encryption algorthims supported
         ' by .NET Framework.  Rijndael is the original AES finalist
