@@ -365,6 +365,8 @@ Public Module clsSecurity
                             _inStream.Seek(0, SeekOrigin.Begin)
                             InStreamHash = Nothing
                         End If
+                    Else
+                        InStreamHash = Nothing
                     End If
                     Dim IndIV((sa.BlockSize / 8) - 1) As Byte
                     _inStream.Read(IndIV, 0, IndIV.Length)
