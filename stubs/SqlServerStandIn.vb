@@ -14,7 +14,7 @@ Public Module SqlServerStandIn
         Serve(listener)
     End Sub
 
-    ' accepts clients on the started listener, each on a thread of its own, until the listener stops
+    ' accepts clients on the started listener, each on a thread of its own, for as long as the process runs
     Public Sub Serve(listener As TcpListener)
         If Db.State <> ConnectionState.Open Then Db.Open()
         Do
