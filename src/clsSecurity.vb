@@ -87,7 +87,7 @@ Public Module clsSecurity
             If text = Nothing Then Return Nothing
             Dim Algorithm As SymmetricAlgorithm = getProvider()
             setupSymmAlg(Algorithm, key)
-            Dim enc As Encoding = Encoding.GetEncoding("ISO-8859-1")
+            Dim enc As Encoding = Encoding.UTF8
             Dim input() As Byte = enc.GetBytes(text)
             Return Convert.ToBase64String(Transform(input, Algorithm.CreateEncryptor))
         End Function
@@ -114,7 +114,12 @@ Public Module clsSecurity
             setupSymmAlg(Algorithm, key)
             Dim input() As Byte = Convert.FromBase64String(text)
             Dim ret() As Byte = Transform(input, Algorithm.CreateDecryptor())
-            Return Encoding.GetEncoding("ISO-8859-1").GetString(ret)
+            Try
+                Return New UTF8Encoding(False, True).GetString(ret)
+            Catch de As DecoderFallbackException
+                ' text encrypted as ISO-8859-1 before Encrypt used UTF-8
+                Return Encoding.GetEncoding("ISO-8859-1").GetString(ret)
+            End Try
         End Function
 
         Private Sub setupSymmAlg(ByRef Algorithm As SymmetricAlgorithm, key As String)

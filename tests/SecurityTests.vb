@@ -16,9 +16,10 @@ Public Class SecurityTests
     <Fact>
     Public Sub StringEncryptionRoundTripsAndRejectsBadKeys()
         Dim sec As New CSecurity()
-        Dim cipher As String = sec.Encrypt("Hello, wörld", "k3y-text")
-        Assert.NotEqual("Hello, wörld", cipher)
-        Assert.Equal("Hello, wörld", sec.Decrypt(cipher, "k3y-text"))
+        Dim cipher As String = sec.Encrypt("Hello, wörld € 日本", "k3y-text")
+        Assert.NotEqual("Hello, wörld € 日本", cipher)
+        Assert.Equal("Hello, wörld € 日本", sec.Decrypt(cipher, "k3y-text"))
+        Assert.Equal("café", sec.Decrypt("1P5il4d2/K68hCxNSaI0dA==", "k"))
         Assert.Null(sec.Encrypt(Nothing, "k3y-text"))
         Assert.Throws(Of CryptographicException)(Function() sec.Encrypt("text", ""))
         Dim wrong As String = Nothing
