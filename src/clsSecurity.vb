@@ -389,8 +389,8 @@ Public Module clsSecurity
                     _outStream.Write(sa.IV, 0, sa.IV.Length)
                     cryptoTransform = sa.CreateEncryptor()
                 End If
-                ' create the CryptoStream
-                cs = New CryptoStream(_outStream, cryptoTransform, CryptoStreamMode.Write)
+                ' create the CryptoStream; it leaves _outStream open for the caller
+                cs = New CryptoStream(_outStream, cryptoTransform, CryptoStreamMode.Write, True)
                 Dim MillisecondUpdate As Integer = 300
                 Dim LastProgressTick As Long = 0
                 Dim BytesRead As Long = 0

@@ -27,7 +27,7 @@ Public Class SecurityTests
             wrong = sec.Decrypt(cipher, "other-key")
         Catch ex As CryptographicException
         End Try
-        Assert.NotEqual("Hello, wörld", wrong)
+        Assert.NotEqual("Hello, wörld € 日本", wrong)
     End Sub
 
     <Theory>
@@ -113,6 +113,8 @@ Public Class SecurityTests
         Dim ms As MemoryStream = Nothing
         Assert.True(New CSecurity().DecryptFileToMemory(EncryptedFile("m.txt", "to memory", "k"), ms, "k"))
         Assert.Equal("to memory", Encoding.ASCII.GetString(ms.ToArray()))
+        ms.Position = 0
+        Assert.Equal(AscW("t"c), ms.ReadByte())
     End Sub
 
     <Theory>
