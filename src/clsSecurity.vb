@@ -287,27 +287,30 @@ Public Module clsSecurity
                                                _HashField As String, _DBTable As String) As Integer
             Dim sConn As SqlClient.SqlConnection = New SqlClient.SqlConnection(_ConnStr)
             Dim oldValues As New List(Of String)
+            Dim sRead As SqlClient.SqlDataReader = Nothing
             sConn.Open()
+            Try
+                Dim strSelectPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
+                    "select distinct " & _OldField & " from " & _DBTable & " where " & _OldField & " is not null", sConn)
+                sRead = strSelectPasswordsCmd.ExecuteReader
 
-            Dim strSelectPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
-                "select distinct " & _OldField & " from " & _DBTable & " where " & _OldField & " is not null", sConn)
-            Dim sRead As SqlClient.SqlDataReader = strSelectPasswordsCmd.ExecuteReader
-
-            Do While sRead.Read
-                If Not IsDBNull(sRead(_OldField)) Then
-                    oldValues.Add(CStr(sRead(_OldField)))
-                End If
-            Loop
-            sRead.Close()
-            SHA1CopyDBField = 0
-            For Each oldValue As String In oldValues
-                Dim strInsertPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
-                    "update " & _DBTable & " set " & _HashField & " = @hash where " & _OldField & " = @old", sConn)
-                strInsertPasswordsCmd.Parameters.AddWithValue("@hash", SHA1ComputeHash(oldValue))
-                strInsertPasswordsCmd.Parameters.AddWithValue("@old", oldValue)
-                SHA1CopyDBField += strInsertPasswordsCmd.ExecuteNonQuery
-            Next
-            sConn.Close()
+                Do While sRead.Read
+                    If Not IsDBNull(sRead(_OldField)) Then
+                        oldValues.Add(CStr(sRead(_OldField)))
+                    End If
+                Loop
+                sRead.Close()
+                SHA1CopyDBField = 0
+                For Each oldValue As String In oldValues
+                    Dim strInsertPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
+                        "update " & _DBTable & " set " & _HashField & " = @hash where " & _OldField & " = @old", sConn)
+                    strInsertPasswordsCmd.Parameters.AddWithValue("@hash", SHA1ComputeHash(oldValue))
+                    strInsertPasswordsCmd.Parameters.AddWithValue("@old", oldValue)
+                    SHA1CopyDBField += strInsertPasswordsCmd.ExecuteNonQuery
+                Next
+            Finally
+                sConn.Close()
+            End Try
 
             sConn = Nothing
             sRead = Nothing
@@ -639,7 +642,11 @@ Public Module clsSecurity
                 ' errors leave CryptSuccess False
             Finally
                 If Not IsNothing(cs) Then
-                    cs.Close()
+                    Try
+                        cs.Close()
+                    Catch ce As CryptographicException
+                        ' the final block failed above (most likely a wrong key)
+                    End Try
                 End If
                 If Not IsNothing(fs) Then
                     fs.Close()
