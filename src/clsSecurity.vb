@@ -397,12 +397,12 @@ Public Module clsSecurity
                 Dim MillisecondUpdate As Integer = 300
                 Dim LastProgressTick As Long = 0
                 Dim BytesRead As Long = 0
-                Dim BajtRead As Integer = 0
+                Dim ChunkBytesRead As Integer = 0
                 Do
-                    BajtRead = _inStream.Read(buff, 0, BUFFSZ)
-                    If BajtRead = 0 Then Exit Do
-                    BytesRead += BajtRead
-                    cs.Write(buff, 0, BajtRead)
+                    ChunkBytesRead = _inStream.Read(buff, 0, BUFFSZ)
+                    If ChunkBytesRead = 0 Then Exit Do
+                    BytesRead += ChunkBytesRead
+                    cs.Write(buff, 0, ChunkBytesRead)
                     If LastProgressTick <> 0 AndAlso BytesRead <> _inStream.Length Then
                         If (DateTime.Now.Ticks - LastProgressTick) / TimeSpan.TicksPerMillisecond < MillisecondUpdate Then Continue Do
                     End If
@@ -578,7 +578,7 @@ Public Module clsSecurity
             Dim cs As CryptoStream = Nothing
             Dim fs As FileStream = Nothing       ' this is the input stream
             Dim fso As FileStream = Nothing       ' this is the output stream
-            Dim bajtsRead As Integer             ' this holds the bajts read in Stream i/o
+            Dim bytesRead As Integer             ' this holds the bytes read in Stream i/o
             Dim buff(BUFFSZ) As Byte             ' this is the buffer for the i/o
             Dim sa As SymmetricAlgorithm = getProvider()   ' get the provider
             Dim cryptIV((sa.BlockSize / 8) - 1) As Byte ' read/write the IV
@@ -621,19 +621,19 @@ Public Module clsSecurity
                 Dim incrCtl As Integer = 0
                 Dim chunksPerPct As Integer = Convert.ToInt32(Math.Ceiling(fi.Length / (BUFFSZ * 1000)))
 
-                bajtsRead = fs.Read(buff, 0, BUFFSZ)
+                bytesRead = fs.Read(buff, 0, BUFFSZ)
                 Dim byteSoFar As Int64 = 0
 
-                While bajtsRead > 0
-                    byteSoFar += bajtsRead
+                While bytesRead > 0
+                    byteSoFar += bytesRead
                     incrCtl += 1
-                    cs.Write(buff, 0, bajtsRead)
+                    cs.Write(buff, 0, bytesRead)
                     If incrCtl >= chunksPerPct Then
                         RaiseEvent CryptFileProgress(byteSoFar, fi.Length)
                         incrCtl = 0
                     End If
                     Array.Clear(buff, 0, buff.Length)
-                    bajtsRead = fs.Read(buff, 0, BUFFSZ)
+                    bytesRead = fs.Read(buff, 0, BUFFSZ)
                 End While
 
                 cs.FlushFinalBlock()
