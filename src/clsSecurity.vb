@@ -376,9 +376,9 @@ Public Module clsSecurity
                     Else
                         InStreamHash = Nothing
                     End If
-                    Dim IndIV((sa.BlockSize / 8) - 1) As Byte
-                    _inStream.Read(IndIV, 0, IndIV.Length)
-                    sa.IV = IndIV
+                    Dim cryptIV((sa.BlockSize / 8) - 1) As Byte
+                    _inStream.Read(cryptIV, 0, cryptIV.Length)
+                    sa.IV = cryptIV
                     cryptoTransform = sa.CreateDecryptor()
                 Else
                     ' assign a fresh random IV to the algorithm and create the ICryptoTransform.
