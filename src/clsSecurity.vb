@@ -290,9 +290,9 @@ Public Module clsSecurity
             Dim sRead As SqlClient.SqlDataReader = Nothing
             sConn.Open()
             Try
-                Dim strSelectPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
+                Dim selectPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
                     "select distinct " & _OldField & " from " & _DBTable & " where " & _OldField & " is not null", sConn)
-                sRead = strSelectPasswordsCmd.ExecuteReader
+                sRead = selectPasswordsCmd.ExecuteReader
 
                 Do While sRead.Read
                     If Not IsDBNull(sRead(_OldField)) Then
@@ -302,11 +302,11 @@ Public Module clsSecurity
                 sRead.Close()
                 SHA1CopyDBField = 0
                 For Each oldValue As String In oldValues
-                    Dim strInsertPasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
+                    Dim updatePasswordsCmd As SqlClient.SqlCommand = New SqlClient.SqlCommand(
                         "update " & _DBTable & " set " & _HashField & " = @hash where " & _OldField & " = @old", sConn)
-                    strInsertPasswordsCmd.Parameters.AddWithValue("@hash", SHA1ComputeHash(oldValue))
-                    strInsertPasswordsCmd.Parameters.AddWithValue("@old", oldValue)
-                    SHA1CopyDBField += strInsertPasswordsCmd.ExecuteNonQuery
+                    updatePasswordsCmd.Parameters.AddWithValue("@hash", SHA1ComputeHash(oldValue))
+                    updatePasswordsCmd.Parameters.AddWithValue("@old", oldValue)
+                    SHA1CopyDBField += updatePasswordsCmd.ExecuteNonQuery
                 Next
             Finally
                 sConn.Close()
