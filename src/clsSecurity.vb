@@ -155,7 +155,7 @@ Public Module clsSecurity
             ' Read the memory stream and convert it back into byte array
             memStream.Position = 0
             Dim result(CType(memStream.Length - 1, Integer)) As Byte
-            memStream.Read(result, 0, CType(result.Length, Integer))
+            memStream.Read(result, 0, result.Length)
             ' close and release the streams
             memStream.Close()
             cryptStream.Close()
@@ -355,7 +355,7 @@ Public Module clsSecurity
             Dim CryptSuccess As Boolean = False
             Dim sa As SymmetricAlgorithm = getProvider()
             Dim FutureException As Exception = Nothing
-            Dim sha512Hasher As SHA512Managed = SHA512.Create
+            Dim sha512Hasher As SHA512 = SHA512.Create
             Dim HashLength As Integer = CInt(sha512Hasher.HashSize / 8)
             Dim InStreamHash(HashLength) As Byte
             Try
@@ -367,7 +367,7 @@ Public Module clsSecurity
                     ' check to see if the input stream is encrypted.  If so, read the hash.
                     If _inStream.Length > HashLength Then
                         _inStream.Read(InStreamHash, 0, HashLength)
-                        Dim TestMagic(("D-ENCRYPT".Length)) As Byte
+                        Dim TestMagic("D-ENCRYPT".Length) As Byte
                         _inStream.Read(TestMagic, 0, "D-ENCRYPT".Length)
                         If Encoding.ASCII.GetString(TestMagic, 0, "D-ENCRYPT".Length) <> "D-ENCRYPT" Then
                             _inStream.Seek(0, SeekOrigin.Begin)
